@@ -54,7 +54,7 @@ Module Module1
       Console.WriteLine("---------------------------------------------------")
       Console.WriteLine("Demo 2: DMM = Math Function for Average Measurement")
       Console.WriteLine("---------------------------------------------------")
-      agDrvr.Function = AgU3606xFunctionEnum.AgU3606xFunctionVoltageAC
+      agDrvr.Function = AgU3606xFunctionEnum.AgU3606xFunctionVoltageDC
       agDrvr.Voltage.DC.Configure(1, AgU3606xResolutionEnum.AgU3606x611)
       agDrvr.Math.Function = AgU3606xMathFunctionEnum.AgU3606xMathStatistic
       agDrvr.Math.Enabled = True
