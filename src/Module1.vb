@@ -99,7 +99,7 @@ Module Module1
       Console.WriteLine("")
       ' *********** End of Example Code ***********
 
-      ReadInstruemtError(agDrvr)
+      ReadInstrumentError(agDrvr)
 
     Catch ex As Exception
       Console.WriteLine()
@@ -125,7 +125,7 @@ Module Module1
   '/* 
   ' * Following call queries, then clears, all pending instrument errors.
   ' */
-  Sub ReadInstruemtError(agDrvr As IIviDriver)
+  Sub ReadInstrumentError(agDrvr As IIviDriver)
     ' Starts nonzero so the loop queries at least once; ErrorQuery overwrites it, and a returned 0
     ' means the error queue is empty and ends the loop.
     Dim errNum As Long = 999

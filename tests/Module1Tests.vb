@@ -37,7 +37,7 @@ Public Class Module1Tests
     driver.Output.SquareRange = AgU3606xOutputVoltageRangeEnum.AgU3606xOutputVoltageRange3_3V
     driver.Output.SquareWave.Amplitude = 4
     Dim errorLine = "ErrorQuery: -222, Data out of range" & vbLf
-    Assert.Equal(vbLf & errorLine & errorLine & "ErrorQuery: 0, No error" & vbLf, Run(Sub() ReadInstruemtError(driver)))
+    Assert.Equal(vbLf & errorLine & errorLine & "ErrorQuery: 0, No error" & vbLf, Run(Sub() ReadInstrumentError(driver)))
   End Sub
 
   <Fact>
